@@ -141,7 +141,7 @@ Public Class AppConfig
         ' There is one settings file per machine, shared by every process that uses this library.
         Provider.ConfigurationFile = Path.Combine(CabineTrackProgramDataFolder(), "CabineTrack.config")
         Provider.EncryptionKey = "TunedCoreBelgiumEvil"
-        Provider.PropertiesToEncrypt = "SqlPassword"
+        Provider.PropertiesToEncrypt = "SQLCabineTrackPassword,SQLCustomerPassword"
         Return Provider
     End Function
 End Class

@@ -23,7 +23,7 @@ Partial Public Class CabineTrackCoreService
         ' in one transaction that is committed only when processing succeeds.
         Dim sw = Stopwatch.StartNew()
 
-        Dim lstMsg = GetObservationListMessage()
+        Dim lstMsg = GetLogCriticalDetails()
 
         ' The response starts as an unknown error and keeps it if the tag cannot be converted or
         ' the station lookup returns Nothing.
@@ -47,14 +47,14 @@ Partial Public Class CabineTrackCoreService
 
         If fDoThisTag Then
             ' using a database connection and cmd, saves having to create a command each time, and means the lifecycle of the cmd object is neater.
-            Using con As New SqlConnection(ConnectionString())
+            Using con As New SqlConnection(CabineTrackConnectionString())
 
                 Dim cmd As SqlCommand
                 Dim reply As String = ""
-                If OpenConFromPool(con, reply) Then
+                If OpenConnection(con, reply) Then
                     cmd = con.CreateCommand
 
-                    stn = GetStationMaste(con, AuthToken)
+                    stn = GetStationByAuthToken(con, AuthToken)
                     If stn IsNot Nothing Then
                         If stn.IsError Then
                             res.SetError(stn.ErrCode, stn.ErrMsg)
@@ -109,7 +109,7 @@ Partial Public Class CabineTrackCoreService
                                     ' failure.
                                     res.ClearError()
                                     AppLogger.LogMsg(LogLevel.Debug, "InternalLogScanObservation Did processing.")
-                                    fDoThisTag = DoProcessingInternalLogScanObservation(cmd, newTag, Obs, ErrDetail)
+                                    fDoThisTag = AddObservation128IdleofAReadOnly(cmd, newTag, Obs, ErrDetail)
                                 End If
                             Else
                                 res.SetError(ErrorCode.SystemComError, ErrDetail)
@@ -181,7 +181,7 @@ Partial Public Class CabineTrackCoreService
         ' New implem, 20/1/2014
         Dim sw = Stopwatch.StartNew()
 
-        Dim lstMsg = GetObservationListMessage()
+        Dim lstMsg = GetLogCriticalDetails()
 
         Dim res As New lstScanObservationResponse(ErrorCode.MsgResponseErrUnknown, "Unknown Error")
         Dim stn As StationMaster = Nothing
@@ -204,10 +204,10 @@ Partial Public Class CabineTrackCoreService
         Dim stationAuthorised As Boolean = False
         ' This connection is used only to authorise and is disposed before the SAP call, so no
         ' connection is held open during the call.
-        Using con As New SqlConnection(ConnectionString())
+        Using con As New SqlConnection(CabineTrackConnectionString())
             Dim reply As String = ""
-            If OpenConFromPool(con, reply) Then
-                stn = GetStationMaste(con, AuthToken)
+            If OpenConnection(con, reply) Then
+                stn = GetStationByAuthToken(con, AuthToken)
                 If stn IsNot Nothing Then
                     If stn.IsError Then
                         res.SetError(stn.ErrCode, stn.ErrMsg)
@@ -321,16 +321,16 @@ Partial Public Class CabineTrackCoreService
             If fDoThisTag Then
                 AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.   1  ({0})", newTag.SeqId)
                 ' using a database connection and cmd, saves having to create a command each time, and means the lifecycle of the cmd object is neater.
-                Using con As New SqlConnection(ConnectionString())
+                Using con As New SqlConnection(CabineTrackConnectionString())
 
                     Dim cmd As SqlCommand
                     Dim reply As String = ""
-                    If OpenConFromPool(con, reply) Then
+                    If OpenConnection(con, reply) Then
                         cmd = con.CreateCommand
 
                         ' The station is looked up again for each tag, on that tag's own
                         ' connection.
-                        stn = GetStationMaste(con, AuthToken)
+                        stn = GetStationByAuthToken(con, AuthToken)
                         ' res is one object for the whole batch, so its error state after the loop
                         ' reflects the last tag that reached this step, not the batch as a whole.
                         If stn IsNot Nothing Then
@@ -348,7 +348,7 @@ Partial Public Class CabineTrackCoreService
                                 If fDoThisTag Then
                                     res.ClearError()
                                     AppLogger.LogMsg(LogLevel.Debug, "InternalLogScanObservation Did processing.")
-                                    fDoThisTag = DoProcessingInternalLogScanObservation(cmd, newTag, obs, ErrDetail)
+                                    fDoThisTag = AddObservation128IdleofAReadOnly(cmd, newTag, obs, ErrDetail)
                                 Else
                                     res.SetError(ErrorCode.SystemComError, ErrDetail)
                                 End If

@@ -46,11 +46,11 @@ Partial Public Class CabineTrackCoreService
         End Try
 
         If okToContinue Then
-            Using SB As New SqlConnection(GlobalFunctions.GetConnectionString)
+            Using SB As New SqlConnection(GlobalFunctions.CabineTrackConnectionString)
                 If OpenConnection(SB, "") Then
                     Dim cmd As SqlCommand = SB.CreateCommand
 
-                    user = GetUserViaAuthToken(SB, AuthToken)
+                    user = GetStationByAuthToken(SB, AuthToken)
                     ' A Nothing user opens no transaction and raises no event, and the initial
                     ' bad-parameters error is returned.
                     If user IsNot Nothing Then
@@ -136,7 +136,7 @@ Partial Public Class CabineTrackCoreService
                                     AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationP2.  not translating tag. So ClearError. ")
                                     ' A False result rolls back the whole transaction, and the
                                     ' response becomes ERROR_SQL with errMsg.
-                                    okToContinue = LogScanObs(cmd, tempTagObj, Obs, errMsg)
+                                    okToContinue = AddObservation128ShippingofAReadOnly(cmd, tempTagObj, Obs, errMsg)
                                 End If
                             Else
                                 scanObsResp.SetError(ErrorCode.ERROR_SQL, errMsg)
@@ -221,11 +221,11 @@ Partial Public Class CabineTrackCoreService
         End Try
 
         If okToContinue Then
-            Using SB As New SqlConnection(GlobalFunctions.GetConnectionString)
+            Using SB As New SqlConnection(GlobalFunctions.CabineTrackConnectionString)
                 If OpenConnection(SB, "") Then
                     Dim cmd As SqlCommand = SB.CreateCommand
 
-                    user = GetUserViaAuthToken(SB, AuthToken)
+                    user = GetStationByAuthToken(SB, AuthToken)
                     If user IsNot Nothing Then
                         If user.IsError Then
                             scanObsResp.SetError(user.ErrCode, user.ErrMsg)
@@ -284,7 +284,7 @@ Partial Public Class CabineTrackCoreService
                                 If x <> "D" Then
                                     scanObsResp.ClearError()
                                     AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationP2.  not translating tag. So ClearError. ")
-                                    okToContinue = LogScanObs(cmd, tempTagObj, Obs, errMsg)
+                                    okToContinue = AddObservation128ShippingofAReadOnly(cmd, tempTagObj, Obs, errMsg)
                                 End If
                             Else
                                 scanObsResp.SetError(ErrorCode.ERROR_SQL, errMsg)

@@ -17,7 +17,7 @@ Partial Public Class CabineTrackCoreService
     Public Function InternalTableMaster_GetByRecordId(AuthToken As String, RecordId As Integer) As CoreTableMasterResponse
 
         Dim oWatch As Stopwatch = Stopwatch.StartNew
-        Dim procName As String = GetCurrentMethod()
+        Dim procName As String = GetCurrentMethodName()
 
         Dim retVal = New CoreTableMasterResponse(ErrorCode.NotSet, "Not Implemented")
 
@@ -27,9 +27,9 @@ Partial Public Class CabineTrackCoreService
 
         ' The Using block closes the connection on every path, including when authentication fails
         ' or the lookup fails.
-        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString())
+        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             If OpenConnection(scn, "") Then
-                stationInfo = CustomAuthHeader(scn, AuthToken)
+                stationInfo = GetStationByAuthToken(scn, AuthToken)
                 ' When CustomAuthHeader returns Nothing, no branch below touches retVal, so the
                 ' caller gets the initial NotSet "Not Implemented" response.
                 If stationInfo IsNot Nothing Then
@@ -38,7 +38,7 @@ Partial Public Class CabineTrackCoreService
                     Else
                         RaiseEvent ClientTransactionReceived(stationInfo, "TableMaster_GetAlls")
 
-                        If GetTableMaster(scn, RecordId, ErrMsg, retVal.TableMasterList) = False Then
+                        If GetTableMasterById(scn, RecordId, ErrMsg, retVal.TableMasterList) = False Then
                             retVal.SetError(ErrorCode.ServerError, "GetTable_GetAll Data Error")
                         ElseIf retVal.TableMasterList.Count < 1 Then
                             retVal.SetError(ErrorCode.NoRecord, "No Records Found")
@@ -68,7 +68,7 @@ Partial Public Class CabineTrackCoreService
     Public Function InternalTableMaster_GetByTableName(AuthToken As String, TableName As String) As CoreTableMasterResponse
 
         Dim oWatch As Stopwatch = Stopwatch.StartNew
-        Dim procName As String = GetCurrentMethod()
+        Dim procName As String = GetCurrentMethodName()
 
         Dim retVal = New CoreTableMasterResponse(ErrorCode.NotSet, "Not Implemented")
 
@@ -76,16 +76,16 @@ Partial Public Class CabineTrackCoreService
 
         Dim ErrMsg As String = String.Empty
 
-        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString())
+        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             If OpenConnection(scn, "") Then
-                stationInfo = CustomAuthHeader(scn, AuthToken)
+                stationInfo = GetStationByAuthToken(scn, AuthToken)
                 If stationInfo IsNot Nothing Then
                     If stationInfo.IsError Then
                         retVal.SetError(stationInfo.ErrCode, stationInfo.ErrMsg)
                     Else
                         RaiseEvent ClientTransactionReceived(stationInfo, "TableMaster_GetAlls")
 
-                        If GetTableMaster(scn, TableName, ErrMsg, retVal.TableMasterList) = False Then
+                        If GetTableMasterByTableName(scn, TableName, ErrMsg, retVal.TableMasterList) = False Then
                             retVal.SetError(ErrorCode.ServerError, "TableMaster_GetByTableName Data Error")
                         ElseIf retVal.TableMasterList.Count < 1 Then
                             retVal.SetError(ErrorCode.NoRecord, "No Records Found")
@@ -115,7 +115,7 @@ Partial Public Class CabineTrackCoreService
     Public Function InternalTableMaster_GetAll(AuthToken As String) As CoreTableMasterResponse
 
         Dim oWatch As Stopwatch = Stopwatch.StartNew
-        Dim procName As String = GetCurrentMethod()
+        Dim procName As String = GetCurrentMethodName()
 
         Dim retVal = New CoreTableMasterResponse(ErrorCode.NotSet, "Not Implemented")
 
@@ -123,9 +123,9 @@ Partial Public Class CabineTrackCoreService
 
         Dim ErrMsg As String = String.Empty
 
-        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString())
+        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             If OpenConnection(scn, "") Then
-                stationInfo = CustomAuthHeader(scn, AuthToken)
+                stationInfo = GetStationByAuthToken(scn, AuthToken)
                 If stationInfo IsNot Nothing Then
                     If stationInfo.IsError Then
                         retVal.SetError(stationInfo.ErrCode, stationInfo.ErrMsg)
@@ -166,16 +166,16 @@ Partial Public Class CabineTrackCoreService
     Friend Shared Function InternalSetStationStatus(AuthToken As String, Status As StationStatus) As CoreResponse
 
         Dim oWatch As Stopwatch = Stopwatch.StartNew
-        Dim procName As String = GetCurrentMethod()
+        Dim procName As String = GetCurrentMethodName()
 
         Dim retVal = New CoreResponse(ErrorCode.NotSet, "Not Implemented")
 
         Dim stationInfo As StationMaster
 
-        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString())
+        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim ErrMsg As String = ""
             If OpenConnection(scn, ErrMsg) Then
-                stationInfo = CustomAuthHeader(scn, AuthToken)
+                stationInfo = GetStationByAuthToken(scn, AuthToken)
                 If stationInfo IsNot Nothing Then
                     If stationInfo.IsError Then
                         retVal.SetError(stationInfo.ErrCode, stationInfo.ErrMsg)
@@ -204,7 +204,7 @@ Partial Public Class CabineTrackCoreService
     Public Function GetStationActivity(AuthToken As String, Station As String) As RFIDTagReadInfoResponse Implements ICoreService.GetStationActivity
 
         Dim oWatch As Stopwatch = Stopwatch.StartNew
-        Dim procName As String = GetCurrentMethod()
+        Dim procName As String = GetCurrentMethodName()
 
         Dim retVal As RFIDTagReadInfoResponse = New RFIDTagReadInfoResponse(ErrorCode.NotSet, "Not Implemented")
 
@@ -212,10 +212,10 @@ Partial Public Class CabineTrackCoreService
 
         Dim success As Boolean = False
 
-        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString())
+        Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim ErrMsg As String = ""
             If OpenConnection(scn, ErrMsg) Then
-                stationInfo = CustomAuthHeader(scn, AuthToken)
+                stationInfo = GetStationByAuthToken(scn, AuthToken)
                 If stationInfo IsNot Nothing Then
                     If stationInfo.IsError Then
                         retVal.SetError(stationInfo.ErrCode, stationInfo.ErrMsg)

@@ -214,9 +214,9 @@ Partial Public Class CabineTrackCoreService
         Dim ret As Boolean = False
 
         Try
-            Using cn As New SqlConnection(GlobalFunctions.GetMySqlConnectString())
+            Using cn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
                 Dim errmsg As String = ""
-                If CheckConnectStation(cn, errmsg) Then
+                If OpenConnection(cn, errmsg) Then
                     ret = DoAuthentication(cn, st)
                 End If
                 If cn.State = ConnectionState.Open Then
@@ -238,9 +238,9 @@ Partial Public Class CabineTrackCoreService
         Dim ret As Boolean = False
 
         Try
-            Using cn As New SqlConnection(GlobalFunctions.GetMySqlConnectString())
+            Using cn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
                 Dim errmsg As String = ""
-                If CheckConnectStation(cn, errmsg) Then
+                If OpenConnection(cn, errmsg) Then
                     ' No WHERE clause, so the token is cleared on every station. AuthTimestamp is
                     ' kept.
                     Using cmd As New SqlCommand("Update StationMaster set AuthToken = NULL;", cn)
@@ -273,9 +273,9 @@ Partial Public Class CabineTrackCoreService
         stations = New List(Of RenleTro.CabineTrack.Syritec.Core.StationMaster)()
         ' Errors from creating the connection or from CheckConnectStation are outside the Try and
         ' reach the caller. The same applies in AddStationMaster.
-        Using cn As New SqlConnection(GlobalFunctions.GetMySqlConnectString())
+        Using cn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim errmsg As String = ""
-            If CheckConnectStation(cn, errmsg) Then
+            If OpenConnection(cn, errmsg) Then
                 Try
                     Using cmd As New SqlCommand("Select * from StationMaster;", cn)
                         Using dsr As SqlDataReader = cmd.ExecuteReader()
@@ -319,9 +319,9 @@ Partial Public Class CabineTrackCoreService
     Friend Shared Function AddStationMaster(ByVal st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
         Dim ret As Boolean = False
 
-        Using cn As New SqlConnection(GlobalFunctions.GetMySqlConnectString())
+        Using cn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim errmsg As String = ""
-            If CheckConnectStation(cn, errmsg) Then
+            If OpenConnection(cn, errmsg) Then
                 Try
                     Using cmd As SqlCommand = cn.CreateCommand()
                         cmd.CommandText = "Update StationMaster set Type = @Type, Description = @Desc, "

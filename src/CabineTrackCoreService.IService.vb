@@ -27,7 +27,7 @@ Partial Public Class CabineTrackCoreService
     ''' </summary>
     Friend Shared Function InternalInsertStation(StnMaster As StationMaster) As Boolean
 
-        Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+        Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim strErr As String = ""
             If OpenConnection(conn, strErr) Then
                 Try
@@ -67,7 +67,7 @@ Partial Public Class CabineTrackCoreService
     ''' </summary>
     Friend Shared Function InternalDeleteStation(LineNumber As String) As Boolean
 
-        Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+        Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim strErr As String = ""
             If OpenConnection(conn, strErr) Then
                 Try

@@ -47,11 +47,11 @@ Partial Public Class CabineTrackCoreService
     Public Sub Subscribe() Implements ICoreService.Subscribe
         ' GetCallbackChannel needs a live duplex operation context, so this works only when
         ' called as a WCF operation.
-        AddSubscriber(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
+        SubscribeEvent(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
     End Sub
 
     Public Sub Unsubscribe() Implements ICoreService.Unsubscribe
-        RemoveSubscriber(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
+        UnSubscribeEvent(OperationContext.Current.GetCallbackChannel(Of ICoreServiceEvents)())
     End Sub
 
     Private Shared Sub OnRFIDTagRead(info As RFIDTagReadInfo)
@@ -79,7 +79,7 @@ Partial Public Class CabineTrackCoreService
         End SyncLock
         ' Dead channels are pruned only after the lock is released and the enumeration has
         ' finished.
-        CleanDeadConnections(fails)
+        RemoveDeadCallBacks(fails)
     End Sub
 
     Public Function AuthenticateStation(ActivationKey As String) As CoreAuthResponse _
@@ -90,15 +90,15 @@ Partial Public Class CabineTrackCoreService
     Friend Shared Function InternalAuthenticateStation(ByVal ActivationKey As String) As CoreAuthResponse
         ' The elapsed time is logged at the end whether or not sign-in succeeded.
         Dim sw As Stopwatch = Stopwatch.StartNew()
-        Dim clientIP As String = GetClientIPAddress()
+        Dim clientIP As String = GetClientAddress()
         ' The response starts as Unknown, and each branch below either clears it or sets a
         ' specific error.
         Dim resp As New CoreAuthResponse(ErrorCode.Unknown, "")
         Dim station As StationMaster
-        Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+        Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim openErr As String = ""
             If OpenConnection(conn, openErr) Then
-                station = GetStationByActivationKey(conn, ActivationKey)
+                station = GetStationMaster(conn, ActivationKey)
                 If station.IsError Then
                     If station.ErrCode = ErrorCode.NotFound Then
                         resp.SetError(ErrorCode.NotAuthorized, "")
@@ -128,7 +128,7 @@ Partial Public Class CabineTrackCoreService
                         station.IPAddress = clientIP
                         station.AuthToken = resp.AuthToken
                         AppLogger.LogMsg(LogLevel.Debug, "")
-                        If Not SaveStationAuth(conn, station) Then
+                        If Not DoMasterAuthentication(conn, station) Then
                             resp.SetError(ErrorCode.DatabaseError, "")
                         Else
                             AppLogger.LogMsg(LogLevel.Debug, "", station.Name)
@@ -159,9 +159,9 @@ Partial Public Class CabineTrackCoreService
     End Sub
 
     Friend Shared Sub InternalStationLogOff(ByVal AuthToken As String)
-        GetClientIPAddress()
+        GetClientAddress()
         Dim station As StationMaster = Nothing
-        Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+        Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim openErr As String = ""
             If OpenConnection(conn, openErr) Then
                 station = GetStationByAuthToken(conn, AuthToken)
@@ -173,7 +173,7 @@ Partial Public Class CabineTrackCoreService
                 If station.IsError Then
                     Return
                 End If
-                If Not ClearStationAuth(conn, station) Then
+                If Not DoAuthentication(conn, station) Then
                     AppLogger.LogMsg(LogLevel.Warning, "", station.ToString())
                 End If
                 RaiseEvent ClientConnectionChanged(station, False)
@@ -188,12 +188,12 @@ Partial Public Class CabineTrackCoreService
 
     Friend Shared Function InternalLogObservation(ByVal AuthToken As String, ByVal Obs As Observation) As CoreResponse
         Dim sw As Stopwatch = Stopwatch.StartNew()
-        Dim clientIP As String = GetClientIPAddress()
+        Dim clientIP As String = GetClientAddress()
         Dim resp As New CoreResponse(ErrorCode.Unknown, "")
         Dim station As StationMaster = Nothing
         Dim success As Boolean = True
         Dim errMsg As String = String.Empty
-        Using conn As New SqlConnection(GlobalFunctions.GetConnectionString())
+        Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim openErr As String = ""
             If OpenConnection(conn, openErr) Then
                 Dim cmd As SqlCommand = conn.CreateCommand()
@@ -224,7 +224,7 @@ Partial Public Class CabineTrackCoreService
                         If success Then
                             resp.ClearError()
                             AppLogger.LogMsg(LogLevel.Debug, "")
-                            success = InsertObservation(cmd, tag, Obs, errMsg)
+                            success = AddObservation128IdleofAReadOnly(cmd, tag, Obs, errMsg)
                         Else
                             resp.SetError(ErrorCode.DatabaseError, errMsg)
                         End If

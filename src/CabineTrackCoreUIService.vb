@@ -140,7 +140,7 @@ Public Class CabineTrackCoreUIService
 
         ' On failure the client gets Nothing, even if part of the list was filled, so it can
         ' tell an error from an empty list.
-        If Not CabineTrackCoreService.InternalGetStationList(lst) Then
+        If Not CabineTrackCoreService.GetStationMasterList(lst) Then
             lst = Nothing
         End If
 
@@ -156,7 +156,7 @@ Public Class CabineTrackCoreUIService
 
     Public Function UpdateStation(StnMaster As StationMaster) As Boolean Implements ICoreUIService.UpdateStation
 
-        Return CabineTrackCoreService.InternalUpdateStation(StnMaster)
+        Return CabineTrackCoreService.AddStationMaster(StnMaster)
 
     End Function
 

@@ -42,10 +42,10 @@ Partial Public Class CabineTrackCoreService
             ObsPassed = False
         End Try
         If ObsPassed Then
-            Using C As New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString)
+            Using C As New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString)
                 If OpenConnection(C) Then
                     Dim cmd As SqlClient.SqlCommand = C.CreateCommand
-                    Station = Authenticate(C, AuthToken)
+                    Station = GetStationByAuthToken(C, AuthToken)
                     ' Authenticate returning Nothing leaves no error set, so the caller gets the
                     ' initial ServerError.
                     If Station Is Nothing Then
@@ -126,7 +126,7 @@ Partial Public Class CabineTrackCoreService
 
                                 AppLogger.LogMsg(LogLevel.Information, ErrMsg.Observation.Init)
 
-                                ObsPassed = CoreObservation(cmd, TagItem,
+                                ObsPassed = AddObservation128ShippingofAReadOnly(cmd, TagItem,
                             Obs, Failed)
                             End If
                         Else
@@ -202,7 +202,7 @@ Partial Public Class CabineTrackCoreService
     ''' Service contract entry point for station start-up records.
     ''' </summary>
     Public Function LogInitialization(AuthToken As String, Obs As Observation) As CoreResponse Implements ICoreService.LogInitialization
-        Return ProcessLogInitialization(AuthToken, Obs)
+        Return InternalLogInitialization(AuthToken, Obs)
     End Function
 
     ''' <summary>
@@ -217,10 +217,10 @@ Partial Public Class CabineTrackCoreService
         Dim Station As StationMaster = Nothing
         Dim ObsPassed As Boolean = True
 
-        Using C As New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString)
+        Using C As New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString)
             If OpenConnection(C) Then
                 Dim cmd As SqlClient.SqlCommand = C.CreateCommand
-                Station = Authenticate(C, AuthToken)
+                Station = GetStationByAuthToken(C, AuthToken)
                 If Station Is Nothing Then
                 ElseIf Station.IsError Then
                     ' The station's own error code and message are passed back to the client.
@@ -238,7 +238,7 @@ Partial Public Class CabineTrackCoreService
                         R.ClearError()
                         AppLogger.LogMsg(LogLevel.Information, ErrMsg.Init.Init)
 
-                        ObsPassed = CoreInitialization(cmd, Init, R.ErrMsg)
+                        ObsPassed = SaveObservation(cmd, Init, R.ErrMsg)
                     End If
 
                     If ObsPassed Then
@@ -303,10 +303,10 @@ Partial Public Class CabineTrackCoreService
         Dim Station As StationMaster = Nothing
         Dim OpPassed As Boolean = True
 
-        Using C As New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString)
+        Using C As New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString)
             If OpenConnection(C) Then
                 Dim cmd As SqlClient.SqlCommand = C.CreateCommand
-                Station = Authenticate(C, AuthToken)
+                Station = GetStationByAuthToken(C, AuthToken)
                 If Station Is Nothing Then
                 ElseIf Station.IsError Then
                     R.SetError(Station.ErrCode, Station.ErrMsg)
@@ -321,7 +321,7 @@ Partial Public Class CabineTrackCoreService
                         R.ClearError()
                         AppLogger.LogMsg(LogLevel.Information, ErrMsg.TableMaster.Insert)
 
-                        OpPassed = CoreTableMaster_Insert(cmd, pTableMaster, R.ErrMsg)
+                        OpPassed = AddTableMasterRecord(cmd, pTableMaster, R.ErrMsg)
                     End If
 
                     If OpPassed Then
@@ -389,10 +389,10 @@ Partial Public Class CabineTrackCoreService
         Dim Station As StationMaster = Nothing
         Dim OpPassed As Boolean = True
 
-        Using C As New SqlClient.SqlConnection(GlobalFunctions.GetConnectionString)
+        Using C As New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString)
             If OpenConnection(C) Then
                 Dim cmd As SqlClient.SqlCommand = C.CreateCommand
-                Station = Authenticate(C, AuthToken)
+                Station = GetStationByAuthToken(C, AuthToken)
                 If Station Is Nothing Then
                 ElseIf Station.IsError Then
                     R.SetError(Station.ErrCode, Station.ErrMsg)
@@ -405,7 +405,7 @@ Partial Public Class CabineTrackCoreService
                         R.ClearError()
                         AppLogger.LogMsg(LogLevel.Information, ErrMsg.TableMaster.Update)
 
-                        OpPassed = CoreTableMaster_Update(cmd, pTableMaster, R.ErrMsg)
+                        OpPassed = UpdateTableMasterRecord(cmd, pTableMaster, R.ErrMsg)
                     End If
 
                     If OpPassed Then
