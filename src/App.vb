@@ -24,7 +24,7 @@ Public Class App
             ' might be corrupted config file so
             ' first rename then try again with a fresh configuration
             Dim fileName = CType(Configuration.Provider, ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
-            Dim newFileName = Path.Combine(Path.GetDirectoryName(fileName), String.Format("{0}_{1}_old.{2}", "CabineTrack", Now.ToString("MMddyyyy")))
+            Dim newFileName = Path.Combine(Path.GetDirectoryName(fileName), String.Format("{0}_{1}_old.{2}", "CabineTrack", Now.ToString("MMddyyyy"), "config"))
 
             ' The unreadable file is moved aside so the second Initialize does not read it again.
             File.Move(fileName, newFileName)

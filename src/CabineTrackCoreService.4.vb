@@ -181,9 +181,9 @@ Partial Public Class CabineTrackCoreService
                         retVal.SetError(stationInfo.ErrCode, stationInfo.ErrMsg)
                     Else
                         ' Success here depends only on authentication. The status is not stored by
-                        ' this method; it is only passed to ClientStatusUpdated listeners.
+                        ' this method; it is only passed to ClientStatusUpdate listeners.
                         retVal.ClearError()
-                        RaiseEvent ClientStatusUpdated(stationInfo, Status)
+                        RaiseEvent ClientStatusUpdate(stationInfo, Status)
                     End If
                 End If
 
@@ -266,9 +266,9 @@ Partial Public Class CabineTrackCoreService
             ' The command is supplied by the caller and may be reused across saves. Clearing it
             ' first keeps earlier parameters from being sent again.
             cmd.Parameters.Clear()
-            ' CommandType is not set here. The parameters reach Obs_Save by name only if the
-            ' caller has set CommandType to StoredProcedure.
+            ' The parameters reach Obs_Save by name as a stored procedure call.
             cmd.CommandText = "Abstraction.Obs_Save"
+            cmd.CommandType = CommandType.StoredProcedure
 
             Dim tag96 As MELLELIO.CabineTrack.TagStructure.Tag96 = Nothing
             Try
@@ -354,6 +354,7 @@ Partial Public Class CabineTrackCoreService
 
             Using cmd As SqlClient.SqlCommand = cmn.CreateCommand
                 cmd.CommandText = "Abstraction.Obs_LoadRecentByStation"
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue(SN_STATIONNAME_DBNAME, StationName)
 
                 Using rdr As SqlClient.SqlDataReader = cmd.ExecuteReader()

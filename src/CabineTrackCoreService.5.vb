@@ -24,6 +24,7 @@ Partial Public Class CabineTrackCoreService
             ' own.
             cmd.Parameters.Clear()
             cmd.CommandText = "spInsert_TagObservations128"
+            cmd.CommandType = CommandType.StoredProcedure
 
             ' A read with no decoded tag still records the observation, with FilterType and SeqId
             ' sent as database nulls.
@@ -84,6 +85,7 @@ Partial Public Class CabineTrackCoreService
 
             cmd.Parameters.Clear()
             cmd.CommandText = "spInsert_TagObservations128"
+            cmd.CommandType = CommandType.StoredProcedure
 
             If tag IsNot Nothing Then
                 cmd.Parameters.Add(AsSqlParameter("@FilterType", tag.FilterValue))
@@ -144,6 +146,7 @@ Partial Public Class CabineTrackCoreService
 
             cmd.Parameters.Clear()
             cmd.CommandText = "spInsert_TableMaster"
+            cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.Add(AsSqlParameter("@TableName", record.TableName, 50, True))
             cmd.Parameters.Add(AsSqlParameter("@TableEntry", record.TableEntry, 50, True))
             cmd.Parameters.Add(AsSqlParameter("@Description", record.Description, 150, True))
@@ -182,6 +185,7 @@ Partial Public Class CabineTrackCoreService
 
             cmd.Parameters.Clear()
             cmd.CommandText = "spUpdate_TableMaster"
+            cmd.CommandType = CommandType.StoredProcedure
 
             cmd.Parameters.Add(AsSqlParameter("@Id", record.RecordId))
             cmd.Parameters.Add(AsSqlParameter("@TableName", record.TableName, 50, True))
@@ -210,7 +214,7 @@ Partial Public Class CabineTrackCoreService
         Catch ex As Exception
             success = False
             errMsg = ex.Message
-            AppLogger.LogMsg(LogLevel.Error, "Error occurred in UpdateTableMasterRecord: {0}, Error Message: {1}", ex.Message)
+            AppLogger.LogMsg(LogLevel.Error, "Error occurred in UpdateTableMasterRecord: {0}, Error Message: {1}", record.ToString(), ex.Message)
         End Try
         Return success
     End Function
@@ -227,6 +231,7 @@ Partial Public Class CabineTrackCoreService
         Try
             Using cmd As SqlCommand = conn.CreateCommand()
                 cmd.CommandText = "GetTableMasterById"
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@Id", id)
                 Using reader As SqlDataReader = cmd.ExecuteReader()
                     While reader.Read()
@@ -263,6 +268,7 @@ Partial Public Class CabineTrackCoreService
         Try
             Using cmd As SqlCommand = conn.CreateCommand()
                 cmd.CommandText = "GetTableMasterByTableName"
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@TableName", tableName)
                 Using reader As SqlDataReader = cmd.ExecuteReader()
                     While reader.Read()

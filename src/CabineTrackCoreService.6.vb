@@ -115,6 +115,7 @@ Partial Public Class CabineTrackCoreService
         Try
             Using cmd As SqlCommand = dbc.CreateCommand()
                 cmd.CommandText = "Update StationMaster set AuthToken = @token, AuthTimestamp = @stamp where Name = @stname"
+                cmd.Parameters.AddWithValue("@token", DBNull.Value)
                 cmd.Parameters.AddWithValue("@stamp", st.AuthTimestamp)
                 cmd.Parameters.AddWithValue("@stname", st.Name)
 

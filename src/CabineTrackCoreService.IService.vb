@@ -15,8 +15,8 @@ Partial Public Class CabineTrackCoreService
     Private Shared clientCallbacks As List(Of ICoreServiceEvents)
 
     'Database connection states
-    Private Shared CabineTrackDBStatus As ServiceStatus
-    Private Shared CustomerDBStatus As ServiceStatus
+    Private Shared CabineTrackDBStatus As New ServiceStatus("CabineTrack database", False, String.Empty)
+    Private Shared CustomerDBStatus As New ServiceStatus("Customer database", False, String.Empty)
 
     Public Shared Event DatabaseConnectionStateChanged As ServiceStateChangedDelegate
 
@@ -152,9 +152,9 @@ Partial Public Class CabineTrackCoreService
         ' The match is on the catalog name, not the server. A connection to any other catalog
         ' skips status tracking. If both configured names are equal, only the first case runs.
         Select Case Conn.Database
-            Case App.Configuration.SQLCabineTrackDataSource
+            Case App.Configuration.SQLCabineTrackInitialCatalog
                 SetServiceState(CabineTrackDBStatus, blnOpen, ErrMsg)
-            Case App.Configuration.SQLCustomerDataSource
+            Case App.Configuration.SQLCustomerInitialCatalog
                 SetServiceState(CustomerDBStatus, blnOpen, ErrMsg)
         End Select
 
@@ -174,21 +174,21 @@ Partial Public Class CabineTrackCoreService
 
     Private Sub SubscribeEvent(cb As ICoreServiceEvents)
 
-        SyncLock clientCallbacks
+        SyncLock CoreServiceEventClients
             ' List allows duplicates, so subscribing twice means every event is delivered
             ' twice.
-            clientCallbacks.Add(cb)
+            CoreServiceEventClients.Add(cb)
         End SyncLock
 
     End Sub
 
     Private Shared Sub UnSubscribeEvent(cb As ICoreServiceEvents)
 
-        SyncLock clientCallbacks
+        SyncLock CoreServiceEventClients
             Try
                 ' Remove returns False for an entry that isn't in the list, and removes only
                 ' the first match.
-                clientCallbacks.Remove(cb)
+                CoreServiceEventClients.Remove(cb)
             Catch ex As Exception
                 'Don't want to tank for a callback error
             End Try

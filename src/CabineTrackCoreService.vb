@@ -100,7 +100,7 @@ Partial Public Class CabineTrackCoreService
             If OpenConnection(conn, openErr) Then
                 station = GetStationMaster(conn, ActivationKey)
                 If station.IsError Then
-                    If station.ErrCode = ErrorCode.NotFound Then
+                    If station.ErrCode = ErrorCode.AccessDenied Then
                         resp.SetError(ErrorCode.NotAuthorized, "")
                         ' An unknown activation key is reported as NotAuthorized, the same
                         ' answer as a station with no licence key.
@@ -232,6 +232,7 @@ Partial Public Class CabineTrackCoreService
                             Try
                                 trans.Commit()
                                 resp.ClearError()
+                                RaiseEvent RFIDTagRead(Obs)
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "", ex.Message)
                                 ' A failed commit is followed by an attempted rollback. Its

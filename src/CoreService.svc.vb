@@ -194,7 +194,45 @@ Partial Public Class CabineTrackCoreService
         Dim SW As Stopwatch = stopwatch.StartNew
         Dim Method As String = GetCurrentMethodName()
         Dim R As New TagListResponse(ErrorCode.ServerError, ErrMsg.ServerError)
+        Dim Station As StationMaster = Nothing
 
+        Using C As New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString)
+            If OpenConnection(C) Then
+                Station = GetStationByAuthToken(C, AuthToken)
+                If Station Is Nothing Then
+                ElseIf Station.IsError Then
+                    R.SetError(Station.ErrCode, Station.ErrMsg)
+                Else
+                    RaiseEvent ClientTransactionReceived(Station, ErrMsg.Observation.IncomigObsPassed)
+                    Try
+                        ' The ids are the label numbers the ERP lists for the list number; an unknown list
+                        ' comes back with a non-zero return code.
+                        Dim opP = New SAP_RemoteFunctionCalls.Outbound_Parms
+                        If SystemManager.SAP_RFCs.RFIDTagLoggingMobile(ListNum, opP) Then
+                            If opP.SUBRC = 0 Then
+                                R.Ids = opP.WA_RESULTS_LIST.Select(Function(record) record.LABEL_NUM).ToList()
+                                R.ClearError()
+                            Else
+                                R.SetError(ErrorCode.NotFound, opP.EP_Message)
+                            End If
+                        End If
+                    Catch ex As Exception
+                        AppLogger.LogMsg(LogLevel.Error, ErrMsg.FileLoad.SAPRead, ex.Message & vbCr & vbCr & ex.ToString)
+                    End Try
+                End If
+            Else
+                R.SetError(ErrorCode.DbUnavailable, ErrMsg.DbUnavailable)
+            End If
+        End Using
+        SW.Stop()
+
+        AppLogger.LogMsg(LogLevel.Information, _
+                  ErrMsg.Observation.PerfFinal, _
+                  DateTime.Now.ToString, _
+                  If(String.IsNullOrEmpty(AuthToken), AuthToken, "***"), _
+                  Method, _
+                  SW.ElapsedMilliseconds.ToString)
+        R.CurrentTime = DateTime.Now
         Return R
     End Function
 

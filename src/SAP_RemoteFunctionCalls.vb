@@ -471,7 +471,7 @@ Public Class SAP_RemoteFunctionCalls
                     rfiditem.TSNUM = WhatsLeftTable(rr).GetString("TSNUM")
                     rfiditem.BELAD = WhatsLeftTable(rr).GetString("BELAD")
                     rfiditem.VBELN = WhatsLeftTable(rr).GetString("VBELN")
-                    rfiditem.KUNNZ = WhatsLeftTable(rr).GetString("VBELN")
+                    rfiditem.KUNNZ = WhatsLeftTable(rr).GetString("KUNNZ")
                     rfiditem.LABEL_NUM = WhatsLeftTable(rr).GetString("LABEL_NUM")
                     rfiditem.MATNR = WhatsLeftTable(rr).GetString("MATNR")
                     rfiditem.PARENT = WhatsLeftTable(rr).GetString("PARENT")
@@ -499,8 +499,40 @@ Public Class SAP_RemoteFunctionCalls
 
     End Function
 
+    ''' <summary>
+    ''' Asks for the pack list ListNum. Its labels come back in WA_RESULTS_LIST (LABEL_NUM only), with the message
+    ''' and SUBRC; a failure returns False.
+    ''' </summary>
     Public Function RFIDTagLoggingMobile(ListNum As Long, ByRef Rply As Outbound_Parms) As Boolean
-        Return True
+        Dim lb_Return As Boolean = False
+        Dim SAPFunctionCall As IRfcFunction = Nothing
+        Dim ListTable As IRfcTable = Nothing
+
+        Try
+            AppLogger.LogMsg(LogLevel.Info, "Sap -> RFIDTagLoggingMobile -> List {0}", ListNum)
+            '
+            '  Call RFC
+            SAPFunctionCall = SAPx.Repository.CreateFunction("ZPP_GET_PACK_LIST_P2")
+            SAPFunctionCall.SetValue("IP_LIST_NUM", ListNum)
+            '
+            ' Actual Remote Call To Execute Function Call
+            SAPFunctionCall.Invoke(SAPx)
+            '
+            ListTable = SAPFunctionCall.GetTable("WA_RESULTS_LIST")
+            Rply.WA_RESULTS_LIST = New List(Of ZPP_WHATS_LEFT_RFID)
+            For rr As Integer = 0 To ListTable.Count - 1
+                Rply.WA_RESULTS_LIST.Add(New ZPP_WHATS_LEFT_RFID With {.LABEL_NUM = ListTable(rr).GetString("LABEL_NUM")})
+            Next
+            Rply.EP_Message = SAPFunctionCall.GetString("EP_P2_MESSAGE")
+            Rply.SUBRC = CInt(SAPFunctionCall.GetString("SUBRC"))
+            AppLogger.LogMsg(LogLevel.Info, "Sap -> RFIDTagLoggingMobile -> Processed Results From Queue -> MESSAGE = {0}, SUBRC = {1}, LABELS = {2}", Rply.EP_Message, Rply.SUBRC, Rply.WA_RESULTS_LIST.Count)
+
+            lb_Return = True
+        Catch ex As Exception
+            lb_Return = False
+            AppLogger.LogMsg(LogLevel.Error, "Sap -> RFIDTagLoggingMobile -> FATAL ERROR -> {0}", ex.Message + vbTab + ex.ToString)
+        End Try
+        Return lb_Return
     End Function
 
 

@@ -1,4 +1,5 @@
 Imports RenleTro.CabineTrack.Syritec.Core
+Imports RenleTro.Logger
 
 ''' <summary>
 ''' Keeps what the monitoring UI is shown: each station with its sign-in state, last status and last transaction,
@@ -17,15 +18,30 @@ Friend Module SystemManager
     Private ReadOnly DatabaseStatuses As New List(Of ServiceStatus)
 
     ''' <summary>
-    ''' Listens to the service, connects to the ERP and loads the station list.
+    ''' Listens to the service, loads the station list, tests both databases and connects to the ERP. Settings that
+    ''' can't be used are logged and the service starts without that part.
     ''' </summary>
     Friend Sub Start()
         AddHandler CabineTrackCoreService.ClientConnectionChanged, AddressOf OnClientConnectionChanged
         AddHandler CabineTrackCoreService.ClientStatusUpdate, AddressOf OnClientStatusUpdate
         AddHandler CabineTrackCoreService.ClientTransactionReceived, AddressOf OnClientTransactionReceived
         AddHandler CabineTrackCoreService.DatabaseConnectionStateChanged, AddressOf OnDatabaseConnectionStateChanged
-        SAP_RFCs = New SAP_RemoteFunctionCalls()
-        UpdateStationList()
+        Try
+            UpdateStationList()
+            CabineTrackCoreService.TestDBConnection(GlobalFunctions.CabineTrackConnectionString())
+            CabineTrackCoreService.TestDBConnection(GlobalFunctions.CustomerConnectionString())
+        Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Error, "Database settings can't be used: {0}", ex.Message)
+        End Try
+        Try
+            SAP_RFCs = New SAP_RemoteFunctionCalls()
+        Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Error, "ERP destination can't be used: {0}", ex.Message)
+        End Try
+    End Sub
+
+    Friend Sub [Stop]()
+        DisposedCalled = True
     End Sub
 
     Friend Function GetAllStations() As List(Of StationInfo)

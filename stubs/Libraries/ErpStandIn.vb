@@ -1,5 +1,6 @@
 ' Plain in-process stand-in for the ERP system behind the SAP connector. It answers the tag-logging function and
-' ZPP_GET_PACK_LIST_P2 from erp-data.csv beside the program, and remembers which shipping labels were scanned.
+' ZPP_GET_PACK_LIST_P2 (a shipping label, or a pack list by its number: the delivery) from erp-data.csv beside
+' the program, and remembers which shipping labels were scanned.
 Imports System.Globalization
 Imports SAP.Middleware.Connector
 
@@ -68,6 +69,10 @@ Friend Module ErpStandIn
     ''' scanned yet; an unknown label gives SUBRC 4 and no data.
     ''' </summary>
     Private Sub AnswerPackList(rfc As RfcFunction)
+        If rfc.GetValue("IP_LIST_NUM") IsNot Nothing Then
+            AnswerListNumber(rfc)
+            Return
+        End If
         Dim labelNum = rfc.GetString("IP_TAG")
         Dim label = Find("LABEL", labelNum)
         If label Is Nothing Then
@@ -103,6 +108,21 @@ Friend Module ErpStandIn
             row.SetValue("MOULDING", other(18))
             rfc.GetTable("WA_RESULTS_LIST").Append(row)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The pack list IP_LIST_NUM (a delivery): its labels in WA_RESULTS_LIST, or SUBRC 4 when it has none.
+    ''' </summary>
+    Private Sub AnswerListNumber(rfc As RfcFunction)
+        Dim listNum = rfc.GetString("IP_LIST_NUM")
+        Dim labels = Records.Where(Function(record) record(0) = "LABEL" AndAlso record(4) = listNum).ToList()
+        For Each label In labels
+            Dim row As New RfcStructure()
+            row.SetValue("LABEL_NUM", label(1))
+            rfc.GetTable("WA_RESULTS_LIST").Append(row)
+        Next
+        rfc.SetValue("SUBRC", If(labels.Count = 0, "4", "0"))
+        rfc.SetValue("EP_P2_MESSAGE", "List " & listNum & If(labels.Count = 0, " not found", " has " & labels.Count & " labels"))
     End Sub
 
 End Module

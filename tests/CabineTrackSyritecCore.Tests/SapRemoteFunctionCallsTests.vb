@@ -42,7 +42,7 @@ Public Class SapRemoteFunctionCallsTests
         Assert.Equal("T100", reply.EP_P2_Item_Info.TRUCK)
         Assert.Equal(0.75, reply.EP_P2_Item_Info.CUBES)
         Assert.DoesNotContain(reply.WA_RESULTS_LIST, Function(left) left.LABEL_NUM = "500002")
-        Assert.Contains(reply.WA_RESULTS_LIST, Function(left) left.LABEL_NUM = "500003" AndAlso left.VBELN = "80002")
+        Assert.Contains(reply.WA_RESULTS_LIST, Function(left) left.LABEL_NUM = "500003" AndAlso left.VBELN = "80002" AndAlso left.KUNNZ = "C2002")
     End Sub
 
     <Fact>

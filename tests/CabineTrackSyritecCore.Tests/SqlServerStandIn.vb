@@ -48,8 +48,9 @@ Public Class SqlServerStandIn
         Return name
     End Function
 
+    ' Enlist=false: a WCF client in the test process leaves an ambient transaction that would hold these writes.
     Public Function Scalar(Sql As String, ParamArray Parameters As Object()()) As Object
-        Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString()), cmd As New SqlCommand(Sql, conn)
+        Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString() & ";Enlist=false"), cmd As New SqlCommand(Sql, conn)
             conn.Open()
             For Each parameter In Parameters
                 cmd.Parameters.AddWithValue(CStr(parameter(0)), parameter(1))

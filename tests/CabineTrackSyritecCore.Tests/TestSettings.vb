@@ -5,6 +5,8 @@
 Friend Module TestSettings
 
     Friend Sub UseThisMachine(Optional SqlPort As Integer = 1433)
+        ' Mono's WCF client leaves an ambient transaction on the thread; the project's own connections would enlist.
+        Transactions.Transaction.Current = Nothing
         Dim settings = App.Configuration
         settings.RFC_Destination = "WCI"
         settings.RFC_AppServerHost = "127.0.0.1"
