@@ -74,32 +74,32 @@ Friend Module SystemManager
         End SyncLock
     End Function
 
-    Private Function FindStation(StnMaster As StationMaster) As StationInfo
+    ''' <summary>
+    ''' Applies one station event to the station's info and tells the UI. A station not in the list is not tracked.
+    ''' </summary>
+    Private Sub OnStationEvent(StnMaster As StationMaster, EvType As StationEventType, Change As Action(Of StationInfo))
+        Dim info As StationInfo
         SyncLock Stations
-            Return Stations.Find(Function(s) s.Station.Name = StnMaster.Name)
+            info = Stations.Find(Function(s) s.Station.Name = StnMaster.Name)
         End SyncLock
-    End Function
+        If info Is Nothing Then Return
+        Change(info)
+        RaiseEvent StationChanged(EvType, info)
+    End Sub
 
     Private Sub OnClientConnectionChanged(StnMaster As StationMaster, IsLoggedOn As Boolean)
-        Dim info = FindStation(StnMaster)
-        If info Is Nothing Then Return
-        info.Station = StnMaster
-        info.IsLoggedOn = IsLoggedOn
-        RaiseEvent StationChanged(StationEventType.ConnectionChanged, info)
+        OnStationEvent(StnMaster, StationEventType.ConnectionChanged, Sub(info)
+                                                                          info.Station = StnMaster
+                                                                          info.IsLoggedOn = IsLoggedOn
+                                                                      End Sub)
     End Sub
 
     Private Sub OnClientStatusUpdate(StnMaster As StationMaster, StnStatus As StationStatus)
-        Dim info = FindStation(StnMaster)
-        If info Is Nothing Then Return
-        info.Status = StnStatus
-        RaiseEvent StationChanged(StationEventType.StatusUpdated, info)
+        OnStationEvent(StnMaster, StationEventType.StatusUpdated, Sub(info) info.Status = StnStatus)
     End Sub
 
     Private Sub OnClientTransactionReceived(StnMaster As StationMaster, TransactionType As String)
-        Dim info = FindStation(StnMaster)
-        If info Is Nothing Then Return
-        info.LastTransaction = TransactionType
-        RaiseEvent StationChanged(StationEventType.TransactionReceived, info)
+        OnStationEvent(StnMaster, StationEventType.TransactionReceived, Sub(info) info.LastTransaction = TransactionType)
     End Sub
 
     Private Sub OnDatabaseConnectionStateChanged(Status As ServiceStatus)

@@ -70,6 +70,18 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub ScanIsCommittedAndAScanThatFailsToWriteIsRolledBack()
+        Dim token = Guid.NewGuid().ToString()
+        Dim name = Db.AddStation(AuthToken:=token)
+        Dim rows = Function() CInt(Db.Scalar("Select count(*) from TagObservations where StationName = @name", {"@name", name}))
+        Assert.False(CabineTrackCoreService.InternalLogScanObservation(token, Read(ItemTag(1001))).IsError)
+        Assert.Equal(1, rows())
+        Dim failed = CabineTrackCoreService.InternalLogScanObservation(token, Read(ItemTag(1001), Date.MinValue))
+        Assert.Equal(ErrorCode.SystemComError, failed.ErrCode)
+        Assert.Equal(1, rows())
+    End Sub
+
+    <Fact>
     Public Sub StationListHoldsEveryStation()
         Dim first = Db.AddStation()
         Dim second = Db.AddStation()
