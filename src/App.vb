@@ -13,9 +13,10 @@ Public Class App
 
     Shared Sub New()
 
+        Configuration = New AppConfig()
+        ' With a debugger attached the constructor's defaults are used and no file is read.
         If (Debugger.IsAttached) Then Exit Sub
 
-        Configuration = New AppConfig()
         ' load but don't rewrite
         Try
             ' Reads the stored file through the provider returned by OnCreateDefaultProvider.

@@ -115,13 +115,14 @@ Partial Public Class CabineTrackCoreService
                                 res.SetError(ErrorCode.SystemComError, ErrDetail)
                             End If
                             ' Commit happens only when processing returned True. A failed commit
-                            ' is rolled back.
+                            ' is rolled back and answered as an error.
                             If fDoThisTag Then
                                 Try
                                     tran.Commit()
                                     res.ClearError()
                                 Catch ex As Exception
                                     AppLogger.LogMsg(LogLevel.Error, "Transaction Commit exception: {0}", ex.Message)
+                                    res.SetError(ErrorCode.SystemComError, ex.Message)
                                     Try
                                         fDoThisTag = False
                                         tran.Rollback()
@@ -272,7 +273,8 @@ Partial Public Class CabineTrackCoreService
                 fDoThisTag = False
             End Try
             AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.")
-            If messageData IsNot Nothing AndAlso messageData.Count > 0 Then
+            ' A tag that converts to Nothing is matched with no SAP row, as in the staging loop.
+            If newTag IsNot Nothing AndAlso messageData IsNot Nothing AndAlso messageData.Count > 0 Then
                 AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.   1")
                 For Each itm In messageData
                     AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.   2    loop   ({0}) ({1})", newTag.SeqId, itm.SEQ_NO.ToString().PadLeft(10, "0"c))
@@ -294,7 +296,7 @@ Partial Public Class CabineTrackCoreService
             AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.    (469)")
             ' Stage rows supply finish, date and material, and message rows supply outcome and
             ' message. The two are matched independently, so a tag can get one without the other.
-            If stageData IsNot Nothing AndAlso stageData.Count > 0 Then
+            If newTag IsNot Nothing AndAlso stageData IsNot Nothing AndAlso stageData.Count > 0 Then
                 AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.   5")
                 For Each itm In stageData
                     AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.   6    loop   ({0}) ({1})", newTag.SeqId, itm.SEQ_NO.ToString().PadLeft(10, "0"c))
@@ -319,7 +321,7 @@ Partial Public Class CabineTrackCoreService
 
             ' does not support failure lists of returned messages, so split between success/fail
             If fDoThisTag Then
-                AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.   1  ({0})", newTag.SeqId)
+                AppLogger.LogMsg(LogLevel.Debug, "logScanObs: SAP_RFCs.   1  ({0})", If(newTag IsNot Nothing, newTag.SeqId, ""))
                 ' using a database connection and cmd, saves having to create a command each time, and means the lifecycle of the cmd object is neater.
                 Using con As New SqlConnection(CabineTrackConnectionString())
 
@@ -358,6 +360,7 @@ Partial Public Class CabineTrackCoreService
                                         res.ClearError()
                                     Catch ex As Exception
                                         AppLogger.LogMsg(LogLevel.Error, "Transaction Commit exception: {0}", ex.Message)
+                                        res.SetError(ErrorCode.SystemComError, ex.Message)
                                         Try
                                             fDoThisTag = False
                                             tran.Rollback()

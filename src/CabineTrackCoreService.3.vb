@@ -151,6 +151,7 @@ Partial Public Class CabineTrackCoreService
                                     scanObsResp.ClearError()
                                 Catch ex As Exception
                                     AppLogger.LogMsg(LogLevel.ERROR, "CabineTrackCoreService.LogScanObservationShipping, exception thrown while tryring to COMMIT a transaction: {0}", ex.Message)
+                                    scanObsResp.SetError(ErrorCode.ERROR_SQL, ex.Message)
                                     Try
                                         okToContinue = False
                                         trans.Rollback()
@@ -296,6 +297,7 @@ Partial Public Class CabineTrackCoreService
                                     scanObsResp.ClearError()
                                 Catch ex As Exception
                                     AppLogger.LogMsg(LogLevel.ERROR, "CabineTrackCoreService.LogScanObservationShipping, exception thrown while tryring to COMMIT a transaction: {0}", ex.Message)
+                                    scanObsResp.SetError(ErrorCode.ERROR_SQL, ex.Message)
                                     Try
                                         okToContinue = False
                                         trans.Rollback()

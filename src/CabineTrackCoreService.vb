@@ -140,8 +140,8 @@ Partial Public Class CabineTrackCoreService
                 End If
                 AppLogger.LogMsg(LogLevel.Debug, "", station.Name, station.IsError.ToString())
                 ' The connection event fires on both success and failure, with IsConnected
-                ' false whenever the station record is in error.
-                RaiseEvent ClientConnectionChanged(station, Not station.IsError)
+                ' false whenever the response carries an error.
+                RaiseEvent ClientConnectionChanged(station, Not resp.IsError)
             Else
                 resp.SetError(ErrorCode.DatabaseError, "")
             End If
@@ -235,6 +235,7 @@ Partial Public Class CabineTrackCoreService
                                 RaiseEvent RFIDTagRead(Obs)
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "", ex.Message)
+                                resp.SetError(ErrorCode.DatabaseError, ex.Message)
                                 ' A failed commit is followed by an attempted rollback. Its
                                 ' own failure is only logged.
                                 Try

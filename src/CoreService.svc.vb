@@ -143,6 +143,7 @@ Partial Public Class CabineTrackCoreService
                                 AppLogger.LogMsg(LogLevel.Error, _
                                 ErrMsg.Observation.CommitSuccessError, _
                                 ex.Message)
+                                R.SetError(ErrorCode.DbUpdateFailure, ex.Message)
                                 Try
                                     ObsPassed = False
                                     ' After a failed commit the transaction may already be
@@ -289,6 +290,7 @@ Partial Public Class CabineTrackCoreService
                             AppLogger.LogMsg(LogLevel.Error, _
                              ErrMsg.Init.CommitFailed, _
                              ex.Message)
+                            R.SetError(ErrorCode.DbUpdateFailure, ex.Message)
                             Try
                                 ObsPassed = False
                                 Tx.Rollback()
@@ -299,6 +301,7 @@ Partial Public Class CabineTrackCoreService
                     Else
 
                         Try
+                            R.SetError(ErrorCode.DbUpdateFailure, R.ErrMsg)
                             Tx.Rollback()
                         Catch exx As Exception
                             AppLogger.LogMsg(LogLevel.Error, ErrMsg.Init.CancelError, exx.Message)
@@ -370,6 +373,7 @@ Partial Public Class CabineTrackCoreService
                             AppLogger.LogMsg(LogLevel.Error, _
                              ErrMsg.TableMaster.CommitFailed, _
                              ex.Message)
+                            R.SetError(ErrorCode.DbUpdateFailure, ex.Message)
                             Try
                                 OpPassed = False
                                 Tx.Rollback()
@@ -380,6 +384,7 @@ Partial Public Class CabineTrackCoreService
                     Else
 
                         Try
+                            R.SetError(ErrorCode.DbUpdateFailure, R.ErrMsg)
                             Tx.Rollback()
                         Catch exx As Exception
                             AppLogger.LogMsg(LogLevel.Error, ErrMsg.TableMaster.RollbackFailed, exx.Message)
@@ -454,6 +459,7 @@ Partial Public Class CabineTrackCoreService
                             AppLogger.LogMsg(LogLevel.Error, _
                              ErrMsg.TableMaster.CommitFailed, _
                              ex.Message)
+                            R.SetError(ErrorCode.DbUpdateFailure, ex.Message)
                             Try
                                 OpPassed = False
                                 Tx.Rollback()
@@ -464,6 +470,7 @@ Partial Public Class CabineTrackCoreService
                     Else
 
                         Try
+                            R.SetError(ErrorCode.DbUpdateFailure, R.ErrMsg)
                             Tx.Rollback()
                         Catch exx As Exception
                             AppLogger.LogMsg(LogLevel.Error, ErrMsg.TableMaster.RollbackFailed, exx.Message)

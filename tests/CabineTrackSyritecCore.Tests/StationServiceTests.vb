@@ -35,11 +35,13 @@ Public Class StationServiceTests
     Public Sub SignInIsRefusedByTheLicenceAndUnknownKeysAreNotAuthorized()
         Dim licensed = Db.AddStation(LicenseKey:="LICENCE")
         Dim unlicensed = Db.AddStation()
+        Assert.True(Service.UI().UpdateStationList())
         Dim embedded = Service.Embedded()
         Assert.Equal(ErrorCode.InvalidLicense, embedded.AuthenticateStation(licensed & "-KEY").ErrCode)
         Assert.Equal(ErrorCode.NotAuthorized, embedded.AuthenticateStation(unlicensed & "-KEY").ErrCode)
         Assert.Equal(ErrorCode.NotAuthorized, embedded.AuthenticateStation("no such key").ErrCode)
         Assert.True(IsDBNull(Db.Scalar("Select AuthToken from StationMaster where Name = @name", {"@name", licensed})))
+        Assert.DoesNotContain(Service.UI().GetAllStations(), Function(s) s.IsLoggedOn AndAlso (s.Station.Name = licensed OrElse s.Station.Name = unlicensed))
     End Sub
 
     <Fact>
@@ -83,6 +85,11 @@ Public Class StationServiceTests
         Assert.Equal("CAB-B1524", response.lstScanObsvResp(0).MATNR)
         Assert.Equal(2, Rows(name))
         Assert.Equal(ErrorCode.MsgResponseErrUnknown, Service.Station().LogPortalObservation("unknown token", New List(Of Observation) From {Read(ItemTag(1002))}).ErrCode)
+        ' A label tag is no item tag (it decodes to Nothing): it is answered and written without SAP's rows.
+        Dim mixed = Service.Station().LogPortalObservation(token, New List(Of Observation) From {Read(LabelTag("500002")), Read(ItemTag(1001))})
+        Assert.Equal({Nothing, "OK"}, mixed.lstScanObsvResp.Select(Function(r) r.Outcome))
+        Assert.False(Service.Station().LogPortalObservation(token, New List(Of Observation) From {Read(LabelTag("500002"))}).IsError)
+        Assert.Equal(2, Rows(name, "SeqId is null"))
     End Sub
 
     <Fact>
@@ -134,6 +141,8 @@ Public Class StationServiceTests
         Dim token = SignedIn(name)
         Assert.False(Service.Station().LogInitialization(token, Read("C3070000" & "00000000000004D2")).IsError)
         Assert.Equal(1, Rows(name, "TagValue = 1234 and FilterType = 7"))
+        Assert.Equal(ErrorCode.DbUpdateFailure, Service.Station().LogInitialization(token, Read("C3070000" & "00000000000004D2", Date.MinValue)).ErrCode)
+        Assert.Equal(1, Rows(name))
         Assert.Equal(ErrorCode.ServerError, Service.Station().LogInitialization("unknown token", Read("C3070000" & "00000000000004D2")).ErrCode)
     End Sub
 
@@ -150,6 +159,8 @@ Public Class StationServiceTests
         Assert.False(station.TableMaster_Update(token, inserted).IsError)
         Assert.Equal("Blue", station.TableMaster_GetByRecordId(token, inserted.RecordId).TableMasterList.Single().TableEntry)
         Assert.Contains(station.TableMaster_GetAll(token).TableMasterList, Function(entry) entry.RecordId = inserted.RecordId)
+        inserted.RecordId = 999999
+        Assert.Equal(ErrorCode.DbUpdateFailure, station.TableMaster_Update(token, inserted).ErrCode)
         Assert.Equal(ErrorCode.ServerError, station.TableMaster_GetByRecordId(token, 999999).ErrCode)
     End Sub
 
