@@ -368,18 +368,16 @@ Partial Public Class CabineTrackCoreService
                         thing.ObservationTime = RenleTro.Data.SqlConnectionManager.GetDateValue(rdr.Item("ObservationTime"), #1/1/1900#)
                         thing.EPCData = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("SerializedEPC"), "", True)
                         thing.SerializedTID = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("SerializedTID"), "", True)
-                        ' A null Portal becomes "", and CInt("") throws. One such row ends the
-                        ' whole load with False.
-                        thing.Portal = CInt(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("Portal"), "", True))
+                        ' A null Portal reads back as 0.
+                        thing.Portal = CInt(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("Portal"), "0", True))
                         thing.StationName = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("StationName"), "", True)
                         thing.Antenna = RenleTro.Data.SqlConnectionManager.GetIntegerValue(rdr.Item("Antenna"), -1)
                         thing.SetObsType(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("ObsType"), "", True))
                         thing.ErrorCode = RenleTro.Data.SqlConnectionManager.GetIntegerValue(rdr.Item("ErrorCode"), -1)
 
                         thing.Code1 = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("Code1"), "", True)
-                        ' PalletId behaves like Portal: a null value becomes "", CULng throws, and
-                        ' the load fails.
-                        thing.PalletId = CULng(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("PalletId"), "", True))
+                        ' PalletId behaves like Portal: a null value reads back as 0.
+                        thing.PalletId = CULng(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr.Item("PalletId"), "0", True))
 
                         Results.Add(thing)
 

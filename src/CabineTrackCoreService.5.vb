@@ -138,7 +138,7 @@ Partial Public Class CabineTrackCoreService
     ''' Like the other cmd-based methods, this one clears cmd's parameters, opens the connection if
     ''' needed and leaves it open.
     ''' </summary>
-    Private Shared Function AddTableMasterRecord(cmd As SqlCommand, record As TableMaster, errMsg As String) As Boolean
+    Private Shared Function AddTableMasterRecord(cmd As SqlCommand, record As TableMaster, ByRef errMsg As String) As Boolean
         Dim success As Boolean = False
         Dim rowCount As Integer = 0
         Try
@@ -177,7 +177,7 @@ Partial Public Class CabineTrackCoreService
     ''' <summary>
     ''' The record's RecordId selects the row to update; the other fields carry the new values.
     ''' </summary>
-    Private Shared Function UpdateTableMasterRecord(cmd As SqlCommand, record As TableMaster, errMsg As String) As Boolean
+    Private Shared Function UpdateTableMasterRecord(cmd As SqlCommand, record As TableMaster, ByRef errMsg As String) As Boolean
         Dim success As Boolean = False
         Dim rowCount As Integer = 0
         Try
@@ -252,6 +252,7 @@ Partial Public Class CabineTrackCoreService
                 End Using
             End Using
         Catch ex As Exception
+            errMsg = ex.Message
             AppLogger.LogMsg(LogLevel.Warning, "Error occured in GetTableMasterById: {0}", ex.Message)
         End Try
         Return success
@@ -285,6 +286,7 @@ Partial Public Class CabineTrackCoreService
                 End Using
             End Using
         Catch ex As Exception
+            errMsg = ex.Message
             AppLogger.LogMsg(LogLevel.Warning, "Error occured in GetTableMasterByTableName: {0}", ex.Message)
         End Try
         Return success
@@ -315,6 +317,7 @@ Partial Public Class CabineTrackCoreService
                 End Using
             End Using
         Catch ex As Exception
+            errMsg = ex.Message
             AppLogger.LogMsg(LogLevel.Warning, "Error occured in GetTableMasterAll: {0}", ex.Message)
         End Try
         Return success

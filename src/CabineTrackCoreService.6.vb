@@ -94,10 +94,10 @@ Partial Public Class CabineTrackCoreService
                 End Using
             End Using
         Catch ex As Exception
-            ' No error is set here. The caller gets whatever st held when the exception happened:
-            ' the NotFound placeholder before a row is read, or a partly filled object during
-            ' mapping.
+            ' As in GetStationMaster, any failure is reported as UnknownError with the exception
+            ' text.
             AppLogger.LogMsg(LogLevel.Warning, "Error while looking for station ipaddress: {0}.", ex)
+            st.SetError(ErrorCode.UnknownError, ex.Message)
         End Try
         Return st
     End Function
@@ -186,7 +186,7 @@ Partial Public Class CabineTrackCoreService
                             .DoorStyle = "",
                             .Species = "",
                             .Hinge = "",
-                            .KDAUF = "",
+                            .KDAUF = RenleTro.Data.SqlConnectionManager.GetStringValue(sqlread("KDAUF"), "", True),
                             .KDPOS = 0,
                             .Rueck = RenleTro.Data.SqlConnectionManager.GetIntegerValue(sqlread("Rueck"), 0),
                             .BDTER = RenleTro.Data.SqlConnectionManager.GetDateValue(sqlread("BDTER"), BDTER),

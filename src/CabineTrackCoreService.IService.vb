@@ -175,9 +175,8 @@ Partial Public Class CabineTrackCoreService
     Private Sub SubscribeEvent(cb As ICoreServiceEvents)
 
         SyncLock CoreServiceEventClients
-            ' List allows duplicates, so subscribing twice means every event is delivered
-            ' twice.
-            CoreServiceEventClients.Add(cb)
+            ' A station that subscribes twice is listed once.
+            If Not CoreServiceEventClients.Contains(cb) Then CoreServiceEventClients.Add(cb)
         End SyncLock
 
     End Sub

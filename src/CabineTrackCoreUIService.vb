@@ -99,8 +99,7 @@ Public Class CabineTrackCoreUIService
     End Function
 
     ''' <summary>
-    ''' Only valid inside a duplex call. A client that calls this twice receives every event
-    ''' twice.
+    ''' Only valid inside a duplex call. A client that calls this twice is listed once.
     ''' </summary>
     Public Sub Subscribe() Implements ICoreUIService.Subscribe
 
@@ -174,7 +173,7 @@ Public Class CabineTrackCoreUIService
         SyncLock clientCallbacks
 
             'Add to list
-            If (cb IsNot Nothing) Then
+            If (cb IsNot Nothing) AndAlso Not clientCallbacks.Contains(cb) Then
                 clientCallbacks.Add(cb)
             End If
         End SyncLock

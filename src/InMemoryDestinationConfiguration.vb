@@ -49,7 +49,7 @@ Public Class InMemoryDestinationConfiguration
             desc = "no description"
         End If
 
-        Console.WriteLine("Added/changed RFC destination '{0}' ({1})" & vbLf, desc, name)
+        Console.WriteLine("Added/changed RFC destination '{0}' ({1})" & vbLf, name, desc)
 
     End Sub
 

@@ -400,7 +400,7 @@ Public Class SAP_RemoteFunctionCalls
             lb_Return = True
         Catch ex As Exception
             lb_Return = False
-
+            AppLogger.LogMsg(LogLevel.Error, "Sap -> SubmitRFCTagList -> FATAL ERROR -> {0}", ex.Message + vbTab + ex.ToString)
         End Try
         Return lb_Return
 
