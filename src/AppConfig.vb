@@ -42,8 +42,8 @@ Public Class AppConfig
     Private Const SQLCUSTOMER_PASSWORD_DEFAULT As String = ""
 
     'rfid specific values
-    Private Const VADER_APP_SERVER_DEFAULT As String = "NCO_TESTS"
-    Private Const VADER_MESSAGE_SERVER_DEFAULT As String = "NCO_LB_TESTS"
+    Private Const ABAP_APP_SERVER_DEFAULT As String = "NCO_TESTS"
+    Private Const ABAP_MESSAGE_SERVER_DEFAULT As String = "NCO_LB_TESTS"
 
     'sap specific values
     Private Const RFC_FunctionName_DEFAULT As String = "Z_RFID_TAG_LOGGING"
@@ -105,8 +105,8 @@ Public Class AppConfig
 
         VerboseLoggingEnabled = CABINETCONFIG_VerboseLoggingEnabled_DEFAULT
 
-        ABAP_APP_SERVER = VADER_APP_SERVER_DEFAULT
-        ABAP_MESSAGE_SERVER = VADER_MESSAGE_SERVER_DEFAULT
+        ABAP_APP_SERVER = ABAP_APP_SERVER_DEFAULT
+        ABAP_MESSAGE_SERVER = ABAP_MESSAGE_SERVER_DEFAULT
 
         RFC_FunctionName = RFC_FunctionName_DEFAULT
         RFC_Destination = RFC_Destination_DEFAULT

@@ -109,7 +109,7 @@ Partial Public Class CabineTrackCoreService
                                     ' failure.
                                     res.ClearError()
                                     AppLogger.LogMsg(LogLevel.Debug, "InternalLogScanObservation Did processing.")
-                                    fDoThisTag = AddObservation128IdleofAReadOnly(cmd, newTag, Obs, ErrDetail)
+                                    fDoThisTag = AddObservation128(cmd, newTag, Obs, ErrDetail)
                                 End If
                             Else
                                 res.SetError(ErrorCode.SystemComError, ErrDetail)
@@ -350,7 +350,7 @@ Partial Public Class CabineTrackCoreService
                                 If fDoThisTag Then
                                     res.ClearError()
                                     AppLogger.LogMsg(LogLevel.Debug, "InternalLogScanObservation Did processing.")
-                                    fDoThisTag = AddObservation128IdleofAReadOnly(cmd, newTag, obs, ErrDetail)
+                                    fDoThisTag = AddObservation128(cmd, newTag, obs, ErrDetail)
                                 Else
                                     res.SetError(ErrorCode.SystemComError, ErrDetail)
                                 End If

@@ -26,7 +26,7 @@ Partial Public Class CabineTrackCoreService
         ' strTagId is used only in the timing log at the end.
         Dim strTagId As String = GetLogCriticalDetails()
         ' The response starts as a bad-parameters error. That error is returned as-is when the tag
-        ' cannot be converted or GetUserViaAuthToken returns Nothing, because neither path sets
+        ' cannot be converted or GetStationByAuthToken returns Nothing, because neither path sets
         ' anything else.
         Dim scanObsResp As New ScanObservationResponseP2(ErrorCode.ERROR_BAD_PARAMETERS, My.Resources.ERMSG_BADPARAMS)
 
@@ -59,7 +59,7 @@ Partial Public Class CabineTrackCoreService
                         Else
                             'The following will normally be done in StartTrans, but since the SQL Connection/Command objects are created here and not there..
                             RaiseEvent ClientTransactionReceived(user, My.Resources.OK_TRAN_STARTED)
-                            ' cmd.Transaction must be set before LogScanObs runs cmd. SqlCommand
+                            ' cmd.Transaction must be set before AddObservation128Shipping runs cmd. SqlCommand
                             ' refuses to execute on a connection with a pending local transaction
                             ' unless the command is enlisted in it.
                             Dim trans As SqlTransaction = SB.BeginTransaction("ScanObservationTrans")
@@ -136,7 +136,7 @@ Partial Public Class CabineTrackCoreService
                                     AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationP2.  not translating tag. So ClearError. ")
                                     ' A False result rolls back the whole transaction, and the
                                     ' response becomes ERROR_SQL with errMsg.
-                                    okToContinue = AddObservation128ShippingofAReadOnly(cmd, tempTagObj, Obs, errMsg)
+                                    okToContinue = AddObservation128Shipping(cmd, tempTagObj, Obs, errMsg)
                                 End If
                             Else
                                 scanObsResp.SetError(ErrorCode.ERROR_SQL, errMsg)
@@ -161,7 +161,7 @@ Partial Public Class CabineTrackCoreService
                                 End Try
                             Else
                                 ' This path rolls back everything written on cmd inside the
-                                ' transaction, including any partial work from LogScanObs.
+                                ' transaction, including any partial work from AddObservation128Shipping.
                                 Try
                                     AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationShipping, !okToContinue so undo transaction")
                                     scanObsResp.SetError(ErrorCode.ERROR_SQL, errMsg)
@@ -285,7 +285,7 @@ Partial Public Class CabineTrackCoreService
                                 If x <> "D" Then
                                     scanObsResp.ClearError()
                                     AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationP2.  not translating tag. So ClearError. ")
-                                    okToContinue = AddObservation128ShippingofAReadOnly(cmd, tempTagObj, Obs, errMsg)
+                                    okToContinue = AddObservation128Shipping(cmd, tempTagObj, Obs, errMsg)
                                 End If
                             Else
                                 scanObsResp.SetError(ErrorCode.ERROR_SQL, errMsg)

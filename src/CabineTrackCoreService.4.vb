@@ -30,7 +30,7 @@ Partial Public Class CabineTrackCoreService
         Using scn As SqlClient.SqlConnection = New SqlClient.SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             If OpenConnection(scn, "") Then
                 stationInfo = GetStationByAuthToken(scn, AuthToken)
-                ' When CustomAuthHeader returns Nothing, no branch below touches retVal, so the
+                ' When GetStationByAuthToken returns Nothing, no branch below touches retVal, so the
                 ' caller gets the initial NotSet "Not Implemented" response.
                 If stationInfo IsNot Nothing Then
                     If stationInfo.IsError Then

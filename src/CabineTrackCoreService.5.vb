@@ -14,11 +14,11 @@ Partial Public Class CabineTrackCoreService
     ''' opened here if needed and left open. Returns False with errMsg set to the exception message
     ''' on any failure.
     ''' </summary>
-    Private Shared Function AddObservation128IdleofAReadOnly(cmd As SqlCommand, tag As Tag128, obs As Observation, ByRef errMsg As String) As Boolean
+    Private Shared Function AddObservation128(cmd As SqlCommand, tag As Tag128, obs As Observation, ByRef errMsg As String) As Boolean
         Dim success As Boolean = False
         Dim rowCount As Integer = 0
         Try
-            AppLogger.LogMsg(LogLevel.Info, "Invoked:AddObservation128IdleofAReadOnly")
+            AppLogger.LogMsg(LogLevel.Info, "Invoked:AddObservation128")
 
             ' cmd is reused between calls, so old parameters are cleared before this call adds its
             ' own.
@@ -74,14 +74,14 @@ Partial Public Class CabineTrackCoreService
     End Function
 
     ''' <summary>
-    ''' Same insert procedure and parameters as the idle variant. Only the SeqId length (18 instead
+    ''' Same insert procedure and parameters as AddObservation128. Only the SeqId length (18 instead
     ''' of 10) and the SeqId log line differ.
     ''' </summary>
-    Private Shared Function AddObservation128ShippingofAReadOnly(cmd As SqlCommand, tag As Tag128Shipping, obs As Observation, ByRef errMsg As String) As Boolean
+    Private Shared Function AddObservation128Shipping(cmd As SqlCommand, tag As Tag128Shipping, obs As Observation, ByRef errMsg As String) As Boolean
         Dim success As Boolean = False
         Dim rowCount As Integer = 0
         Try
-            AppLogger.LogMsg(LogLevel.Info, "Invoked:AddObservation128ShippingofAReadOnly")
+            AppLogger.LogMsg(LogLevel.Info, "Invoked:AddObservation128Shipping")
 
             cmd.Parameters.Clear()
             cmd.CommandText = "spInsert_TagObservations128"

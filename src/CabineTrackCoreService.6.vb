@@ -105,7 +105,7 @@ Partial Public Class CabineTrackCoreService
     ''' <summary>
     ''' Stamps the station found by Name with the current local time.
     ''' </summary>
-    Private Shared Function DoAuthentication(ByVal dbc As SqlConnection, ByRef st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
+    Private Shared Function ClearStationAuth(ByVal dbc As SqlConnection, ByRef st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
         Dim ret As Boolean = False
 
         ' st is passed ByRef, and the caller's object gets the cleared token and the new stamp
@@ -135,7 +135,7 @@ Partial Public Class CabineTrackCoreService
     ''' Writes the caller's IPAddress, AuthToken and AuthTimestamp as given. Nothing is generated
     ''' here.
     ''' </summary>
-    Friend Shared Function DoMasterAuthentication(ByVal dbc As SqlConnection, ByVal st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
+    Friend Shared Function SaveStationAuth(ByVal dbc As SqlConnection, ByVal st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
         Dim ret As Boolean = False
         Try
             Using cmd As SqlCommand = dbc.CreateCommand()
@@ -208,7 +208,7 @@ Partial Public Class CabineTrackCoreService
     End Function
 
     ''' <summary>
-    ''' Uses its own connection and goes on only when CheckConnectStation reports success. Its
+    ''' Uses its own connection and goes on only when OpenConnection reports success. Its
     ''' message is discarded, so a failed check returns False with nothing logged here.
     ''' </summary>
     Friend Shared Function DoActivation(ByVal st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
@@ -218,7 +218,7 @@ Partial Public Class CabineTrackCoreService
             Using cn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
                 Dim errmsg As String = ""
                 If OpenConnection(cn, errmsg) Then
-                    ret = DoAuthentication(cn, st)
+                    ret = ClearStationAuth(cn, st)
                 End If
                 If cn.State = ConnectionState.Open Then
                     cn.Close()
@@ -272,8 +272,8 @@ Partial Public Class CabineTrackCoreService
         ' when the connection check fails. If reading fails partway through, the rows already
         ' added stay in the list while the result is False.
         stations = New List(Of RenleTro.CabineTrack.Syritec.Core.StationMaster)()
-        ' Errors from creating the connection or from CheckConnectStation are outside the Try and
-        ' reach the caller. The same applies in AddStationMaster.
+        ' Errors from creating the connection or from OpenConnection are outside the Try and
+        ' reach the caller. The same applies in UpdateStationMaster.
         Using cn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())
             Dim errmsg As String = ""
             If OpenConnection(cn, errmsg) Then
@@ -313,11 +313,11 @@ Partial Public Class CabineTrackCoreService
     End Function
 
     ''' <summary>
-    ''' Despite the name, this only updates an existing row found by Name and never inserts one. If
+    ''' Updates only an existing row found by Name and never inserts one. If
     ''' no row has that Name it returns False. IPAddress, AuthToken, AuthTimestamp and CreationDate
     ''' are left unchanged.
     ''' </summary>
-    Friend Shared Function AddStationMaster(ByVal st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
+    Friend Shared Function UpdateStationMaster(ByVal st As RenleTro.CabineTrack.Syritec.Core.StationMaster) As Boolean
         Dim ret As Boolean = False
 
         Using cn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString())

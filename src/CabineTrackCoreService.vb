@@ -128,7 +128,7 @@ Partial Public Class CabineTrackCoreService
                         station.IPAddress = clientIP
                         station.AuthToken = resp.AuthToken
                         AppLogger.LogMsg(LogLevel.Debug, "")
-                        If Not DoMasterAuthentication(conn, station) Then
+                        If Not SaveStationAuth(conn, station) Then
                             resp.SetError(ErrorCode.DatabaseError, "")
                         Else
                             AppLogger.LogMsg(LogLevel.Debug, "", station.Name)
@@ -173,7 +173,7 @@ Partial Public Class CabineTrackCoreService
                 If station.IsError Then
                     Return
                 End If
-                If Not DoAuthentication(conn, station) Then
+                If Not ClearStationAuth(conn, station) Then
                     AppLogger.LogMsg(LogLevel.Warning, "", station.ToString())
                 End If
                 RaiseEvent ClientConnectionChanged(station, False)
@@ -207,7 +207,7 @@ Partial Public Class CabineTrackCoreService
                         Dim trans As SqlTransaction
                         RaiseEvent ClientTransactionReceived(station, "")
                         ' If tag conversion throws, tag stays Nothing and the observation is
-                        ' still passed to InsertObservation.
+                        ' still passed to AddObservation128.
                         tag = Nothing
                         Try
                             tag = Tag128.TryConvertTagHexToTag128(Obs.TagId.GetHexStringFull())
@@ -224,7 +224,7 @@ Partial Public Class CabineTrackCoreService
                         If success Then
                             resp.ClearError()
                             AppLogger.LogMsg(LogLevel.Debug, "")
-                            success = AddObservation128IdleofAReadOnly(cmd, tag, Obs, errMsg)
+                            success = AddObservation128(cmd, tag, Obs, errMsg)
                         Else
                             resp.SetError(ErrorCode.DatabaseError, errMsg)
                         End If

@@ -155,7 +155,7 @@ Public Class CabineTrackCoreUIService
 
     Public Function UpdateStation(StnMaster As StationMaster) As Boolean Implements ICoreUIService.UpdateStation
 
-        Return CabineTrackCoreService.AddStationMaster(StnMaster)
+        Return CabineTrackCoreService.UpdateStationMaster(StnMaster)
 
     End Function
 
@@ -185,7 +185,7 @@ Public Class CabineTrackCoreUIService
             Try
                 clientCallbacks.Remove(cb)
             Catch ex As Exception
-                'Don't want roil tank for a UI callback error
+                'Don't want to tank for a UI callback error
             End Try
 
         End SyncLock
@@ -200,7 +200,7 @@ Public Class CabineTrackCoreUIService
                 Try
                     UnSubscribeEvent(cb)
                 Catch ex As Exception
-                    'Don't want roil tank for a UI callback error
+                    'Don't want to tank for a UI callback error
                 End Try
             Next
 

@@ -46,7 +46,7 @@ Partial Public Class CabineTrackCoreService
                 If OpenConnection(C) Then
                     Dim cmd As SqlClient.SqlCommand = C.CreateCommand
                     Station = GetStationByAuthToken(C, AuthToken)
-                    ' Authenticate returning Nothing leaves no error set, so the caller gets the
+                    ' GetStationByAuthToken returning Nothing leaves no error set, so the caller gets the
                     ' initial ServerError.
                     If Station Is Nothing Then
                     ElseIf Station.IsError Then
@@ -121,12 +121,12 @@ Partial Public Class CabineTrackCoreService
                             ' commit clears the error.
                             If GetWhatsLeft <> PickPak.OneMoreWhatsLeft Then
                                 ' Clearing here means the ERP result does not decide success. Only
-                                ' CoreObservation and the commit do.
+                                ' AddObservation128Shipping and the commit do.
                                 R.ClearError()
 
                                 AppLogger.LogMsg(LogLevel.Information, ErrMsg.Observation.Init)
 
-                                ObsPassed = AddObservation128ShippingofAReadOnly(cmd, TagItem,
+                                ObsPassed = AddObservation128Shipping(cmd, TagItem,
                             Obs, Failed)
                             End If
                         Else
@@ -246,7 +246,7 @@ Partial Public Class CabineTrackCoreService
 
     ''' <summary>
     ''' Writes one station start-up record in its own transaction. It is committed only when
-    ''' CoreInitialization succeeds, otherwise it is rolled back.
+    ''' SaveObservation succeeds, otherwise it is rolled back.
     ''' </summary>
     Public Function InternalLogInitialization(AuthToken As String, _
                                                            Init As Observation) As CoreResponse
@@ -334,7 +334,7 @@ Partial Public Class CabineTrackCoreService
 
     ''' <summary>
     ''' Inserts one table entry inside a transaction that is committed only when
-    ''' CoreTableMaster_Insert returns True.
+    ''' AddTableMasterRecord returns True.
     ''' </summary>
     Public Function InternalTableMaster_Insert(AuthToken As String, _
                                                            pTableMaster As TableMaster) As CoreResponse
@@ -422,7 +422,7 @@ Partial Public Class CabineTrackCoreService
 
     ''' <summary>
     ''' Updates one table entry. It has the same authenticate, commit or rollback flow as the
-    ''' insert, with CoreTableMaster_Update doing the write.
+    ''' insert, with UpdateTableMasterRecord doing the write.
     ''' </summary>
     Public Function InternalTableMaster_Update(AuthToken As String, _
                                                            pTableMaster As TableMaster) As CoreResponse

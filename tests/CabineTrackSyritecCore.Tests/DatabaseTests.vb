@@ -95,10 +95,10 @@ Public Class DatabaseTests
     Public Sub StationUpdateChangesOnlyAKnownStation()
         Dim name = Db.AddStation()
         Dim station As New StationMaster With {.Name = name, .StationType = "PORTAL", .Description = "Dock 4", .ActivationKey = name & "-NEW", .TampDelay = 9, .TagMgrTimeOut = 8, .TagMgrDupTime = 7}
-        Assert.True(CabineTrackCoreService.AddStationMaster(station))
+        Assert.True(CabineTrackCoreService.UpdateStationMaster(station))
         Assert.Equal("PORTAL", Db.Scalar("Select Type from StationMaster where ActivationKey = @key", {"@key", name & "-NEW"}))
         station.Name = "nobody"
-        Assert.False(CabineTrackCoreService.AddStationMaster(station))
+        Assert.False(CabineTrackCoreService.UpdateStationMaster(station))
     End Sub
 
 End Class
