@@ -29,8 +29,6 @@ Partial Public Class CabineTrackCoreService
         ' the station lookup returns Nothing.
         Dim res As New ScanObservationResponse(ErrorCode.MsgResponseErrUnknown, "Unknown Error")
         Dim stn As StationMaster = Nothing
-        Dim PLCChecks As String = ""
-        Dim PLCDValue As String = ""
         Dim fDoThisTag As Boolean = True
         Dim ErrDetail As String = String.Empty
         ' Get the details for the tag 
@@ -74,8 +72,6 @@ Partial Public Class CabineTrackCoreService
 
                             Try
                                 Dim myReturnParams As SAP_RemoteFunctionCalls.Outbound_Parms = New SAP_RemoteFunctionCalls.Outbound_Parms
-                                Dim retVal = New ScanObservationResponse()
-                                retVal.SetError(ErrorCode.MsgResponseErrUnknown, "Message Undetermined for [SendObservation]")
 
                                 ' An exception from the SAP call is only logged. The scan is still
                                 ' recorded below, without the SAP fields.
@@ -186,14 +182,11 @@ Partial Public Class CabineTrackCoreService
 
         Dim res As New lstScanObservationResponse(ErrorCode.MsgResponseErrUnknown, "Unknown Error")
         Dim stn As StationMaster = Nothing
-        Dim PLCChecks As String = ""
-        Dim PLCDValue As String = ""
         Dim fDoThisTag As Boolean = True
         Dim ErrDetail As String = String.Empty
         ' Get the details for the tag 
         Dim newTag As MELLELIO.CabineTrack.TagStructure.Tag128 = Nothing
         Dim testTag As MELLELIO.CabineTrack.TagStructure.Tag128 = Nothing
-        Dim RFCParams As New List(Of RFCPortalCallData)
         Dim stageData As List(Of SAP_RemoteFunctionCalls.ZPP_Buggy_Slot) = Nothing
         Dim messageData As List(Of SAP_RemoteFunctionCalls.ZPPS_RFID_MESSAGE) = Nothing
         Dim msgCallRes As Boolean = False

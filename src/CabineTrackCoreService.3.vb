@@ -46,11 +46,11 @@ Partial Public Class CabineTrackCoreService
         End Try
 
         If okToContinue Then
-            Using SB As New SqlConnection(GlobalFunctions.CabineTrackConnectionString)
-                If OpenConnection(SB, "") Then
-                    Dim cmd As SqlCommand = SB.CreateCommand
+            Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString)
+                If OpenConnection(conn, "") Then
+                    Dim cmd As SqlCommand = conn.CreateCommand
 
-                    user = GetStationByAuthToken(SB, AuthToken)
+                    user = GetStationByAuthToken(conn, AuthToken)
                     ' A Nothing user opens no transaction and raises no event, and the initial
                     ' bad-parameters error is returned.
                     If user IsNot Nothing Then
@@ -62,7 +62,7 @@ Partial Public Class CabineTrackCoreService
                             ' cmd.Transaction must be set before AddObservation128Shipping runs cmd. SqlCommand
                             ' refuses to execute on a connection with a pending local transaction
                             ' unless the command is enlisted in it.
-                            Dim trans As SqlTransaction = SB.BeginTransaction("ScanObservationTrans")
+                            Dim trans As SqlTransaction = conn.BeginTransaction("ScanObservationTrans")
                             cmd.Transaction = trans
 
 
@@ -72,8 +72,6 @@ Partial Public Class CabineTrackCoreService
 
                             Try
                                 Dim SAPSyritec As New SAP_RemoteFunctionCalls.Outbound_Parms
-
-                                Call New ScanObservationResponseP2().SetError(ErrorCode.ERROR_BAD_PARAMETERS, My.Resources.ERMSG_BADPARAMS)
 
                                 ' Any exception from the SAP call is caught and only logged.
                                 ' okToContinue stays True, so the scan is still recorded in the
@@ -131,7 +129,7 @@ Partial Public Class CabineTrackCoreService
                             If okToContinue Then
                                 ' With "D" no observation row is written. The empty transaction
                                 ' still commits below, and the error is cleared there instead.
-                                If GetWhatsLeft <> "D" Then
+                                If GetWhatsLeft <> PickPak.OneMoreWhatsLeft Then
                                     scanObsResp.ClearError()
                                     AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationP2.  not translating tag. So ClearError. ")
                                     ' A False result rolls back the whole transaction, and the
@@ -178,8 +176,8 @@ Partial Public Class CabineTrackCoreService
 
                 ' The explicit Close happens before End Using disposes the connection. Both paths
                 ' release the connection.
-                If SB.State = ConnectionState.Open Then
-                    SB.Close()
+                If conn.State = ConnectionState.Open Then
+                    conn.Close()
                 End If
             End Using
         End If
@@ -222,32 +220,30 @@ Partial Public Class CabineTrackCoreService
         End Try
 
         If okToContinue Then
-            Using SB As New SqlConnection(GlobalFunctions.CabineTrackConnectionString)
-                If OpenConnection(SB, "") Then
-                    Dim cmd As SqlCommand = SB.CreateCommand
+            Using conn As New SqlConnection(GlobalFunctions.CabineTrackConnectionString)
+                If OpenConnection(conn, "") Then
+                    Dim cmd As SqlCommand = conn.CreateCommand
 
-                    user = GetStationByAuthToken(SB, AuthToken)
+                    user = GetStationByAuthToken(conn, AuthToken)
                     If user IsNot Nothing Then
                         If user.IsError Then
                             scanObsResp.SetError(user.ErrCode, user.ErrMsg)
                         Else
                             'The following will normally be done in StartTrans, but since the SQL Connection/Command objects are created here and not there..
                             RaiseEvent ClientTransactionReceived(user, My.Resources.OK_TRAN_STARTED)
-                            Dim trans As SqlTransaction = SB.BeginTransaction("ScanObservationTrans")
+                            Dim trans As SqlTransaction = conn.BeginTransaction("ScanObservationTrans")
                             cmd.Transaction = trans
 
 
                             'Go out to SAP and get the information for  the observation.  We cant use OutboundController.GetItemViaSeqID because 
                             'we know what WHATSLEFT tag we are going to scan, and the RFID tag we scan doesnt have any info on WhatsLeft
-                            Dim x As String = Obs.StationName
+                            Dim saveStationName As String = Obs.StationName
                             Obs.StationName = user.Name
 
-                            AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationMalfuncJunc.  Overriding station: " & x & ", with: " & user.Name)
+                            AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationMalfuncJunc.  Overriding station: " & saveStationName & ", with: " & user.Name)
 
                             Try
                                 Dim SAPSyritec As New SAP_RemoteFunctionCalls.Outbound_Parms
-
-                                Call New ScanObservationResponseP2().SetError(ErrorCode.ERROR_BAD_PARAMETERS, My.Resources.ERMSG_BADPARAMS)
 
                                 ' Blank characters are sent for GetWhatsLeft and RedDot, and empty
                                 ' strings for the truck and the last parameter.
@@ -282,7 +278,7 @@ Partial Public Class CabineTrackCoreService
                             If okToContinue Then
                                 ' Only a client station name of exactly "D" skips writing the
                                 ' observation. Every other value writes it inside the transaction.
-                                If x <> "D" Then
+                                If saveStationName <> "D" Then
                                     scanObsResp.ClearError()
                                     AppLogger.LogMsg(LogLevel.INFO, "CabineTrackCoreService.LogScanObservationP2.  not translating tag. So ClearError. ")
                                     okToContinue = AddObservation128Shipping(cmd, tempTagObj, Obs, errMsg)
@@ -320,8 +316,8 @@ Partial Public Class CabineTrackCoreService
                     scanObsResp.SetError(ErrorCode.ERROR_SQL, My.Resources.ERMSG_NODB)
                 End If
 
-                If SB.State = ConnectionState.Open Then
-                    SB.Close()
+                If conn.State = ConnectionState.Open Then
+                    conn.Close()
                 End If
             End Using
         End If

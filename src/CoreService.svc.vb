@@ -57,17 +57,14 @@ Partial Public Class CabineTrackCoreService
                         RaiseEvent ClientTransactionReceived(Station, ErrMsg.Observation.IncomigObsPassed)
                         Dim Tx As SqlClient.SqlTransaction = C.BeginTransaction(ErrMsg.Observation.IncomigObsPassed)
                         ' A command on a connection with an open local transaction must carry that
-                        ' transaction, or executing it throws. VB names are case-insensitive, so
-                        ' CMD and cmd are the same variable.
-                        CMD.Transaction = Tx
+                        ' transaction, or executing it throws.
+                        cmd.Transaction = Tx
                         ' The station name comes from the authenticated token and overwrites any
                         ' value the client sent.
                         Obs.StationName = Station.Name
 
                         Try
                             Dim opP = New SAP_RemoteFunctionCalls.Outbound_Parms
-                            Dim RSap As New ScanObservationResponseP2
-                            RSap.SetError(ErrorCode.ServerError, ErrMsg.ServerError)
                             ' opP is filled by the ERP call. Its item info and result list are
                             ' read only when the call reports success.
                             If SystemManager.SAP_RFCs.RFIDTagLoggingP2(Obs.UserId, TagItem.SeqId, ErrMsg.Observation.ShipLog, GetWhatsLeft, " "c, TruckNum, DropNum, opP) Then

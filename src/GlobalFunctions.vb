@@ -26,7 +26,6 @@ Friend Module GlobalFunctions
     Friend Function CabineTrackConnectionString() As String
         ' Settings are read from App.Configuration on every call, so the result follows whatever
         ' is currently loaded.
-        Dim parameter_SQLServer_SqlConnectionStringBuilder As New SqlConnectionStringBuilder
         'build the connection string
         Return GenerateConnectionString(DataSource:=Core.App.Configuration.SQLCabineTrackDataSource,
                                         InitialCatalog:=Core.App.Configuration.SQLCabineTrackInitialCatalog,
@@ -37,7 +36,6 @@ Friend Module GlobalFunctions
     End Function
 
     Friend Function CustomerConnectionString() As String
-        Dim parameter_SQLServer_SqlConnectionStringBuilder As New SqlConnectionStringBuilder
         'build the connection string
         Return GenerateConnectionString(DataSource:=Core.App.Configuration.SQLCustomerDataSource,
                                         InitialCatalog:=Core.App.Configuration.SQLCustomerInitialCatalog,
